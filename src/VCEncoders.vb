@@ -112,3 +112,14 @@ Public Class VCLogging
         End Try
     End Sub
 End Class
+
+''' <summary>
+''' Wraps the shared Media Foundation encoder for HEVC output.
+''' </summary>
+Public Class VCHEVCEncoder
+    Inherits MediaFoundation.MFEncoder
+
+    Public Sub New(ByVal dev As VCDevice)
+        MyBase.New(MediaFoundation.MFMediaType.HEVC, dev)
+    End Sub
+End Class
