@@ -120,15 +120,15 @@ Public Class SRTAudioStream
             dstIndex += dstChannels * 4
         Next
 
-        Dim remainder As Integer = m_WritePosition - dstIndex
+        Dim remainder As Integer = m_WritePosition - srcIndex \ 4
         If remainder > 0 Then
 
             Dim b() As Single = m_TempBuffer
-            Buffer.BlockCopy(m_Buffer, dstIndex, b, 0, remainder * 4)
+            Buffer.BlockCopy(m_Buffer, srcIndex, b, 0, remainder * 4)
             m_TempBuffer = m_Buffer
             m_Buffer = b
         End If
-        m_WritePosition = 0
+        m_WritePosition = Math.Max(remainder, 0)
     End Sub
     Public ReadOnly Property SampleLength() As Integer
 
