@@ -161,6 +161,14 @@ Public Class VCBuffer
         m_Buffer = Marshal.AllocHGlobal(maxLength)
     End Sub
 
+    ''' <summary>
+    ''' Takes over memory from Marshal.AllocHGlobal.
+    ''' </summary>
+    Public Sub New(ByVal p As IntPtr, ByVal maxLength As Integer)
+        m_MaxLength = maxLength
+        m_Buffer = p
+    End Sub
+
     Public Function LockBuffer() As IntPtr
         Return m_Buffer
     End Function

@@ -246,7 +246,7 @@ int FF_SetVideoCodec(FFInstance *i, const char *codecName, int pix_fmt, int widt
         ctx->gop_size = 300;
         if (profile > 0) ctx->profile = profile;
         av_opt_set(ctx->priv_data, "preset", "ultrafast", 0);
-        av_opt_set(ctx->priv_data, "tune", "zerolatency", 0);
+        if (!strncmp(c->name, "libx26", 6)) av_opt_set(ctx->priv_data, "tune", "zerolatency", 0);
         av_opt_set(ctx->priv_data, "x265-params", "log-level=error", 0);
         av_opt_set(ctx->priv_data, "usage", "realtime", 0);
         av_opt_set_int(ctx->priv_data, "cpu-used", 8, 0);
