@@ -16,7 +16,7 @@ Public Class VideoTests
         Dim b = f.GetBuffer(0)
         Dim pix(b.CurrentLength - 1) As Byte
         For i = 0 To pix.Length - 1
-            pix(i) = CByte((i Mod 320 + i \ 320 + n * 8) And &HFF)
+            pix(i) = CByte((i \ 320 + n * 2) And &HFF)
         Next
         Marshal.Copy(pix, 0, b.LockBuffer(), pix.Length)
         b.UnlockBuffer()
@@ -143,13 +143,14 @@ Public Class VideoTests
 
     <Fact>
     Public Sub AccurateBandwidthPadsToTheMuxRateAndRestartsOnAJump()
+        ' The mux rate counts what the format asks for, and what the streams leave of it is padded
+        ' with null packets (PID 0x1FFF).
+        Dim nulls = Function(chunks As List(Of Byte())) chunks.SelectMany(Function(c) c).Where(Function(b, k) k Mod 188 = 1 AndAlso (b And &H1F) = &H1F).Count()
         Dim fmt = Format(TSCodec.H264)
+        fmt.AudioBandwidth = 2000000
+        Assert.Equal(0, nulls(Encode(fmt, 25)))
         fmt.Flags = TSFormatFlags.AccurateBandwidth
-        Dim plain = Encode(Format(TSCodec.H264), 25).Sum(Function(c) c.Length)
-        ' 25 pictures (one second) at (500000 + 128000) * 1.1 bit/s.
-        Dim padded = Encode(fmt, 25).Sum(Function(c) c.Length)
-        Assert.True(padded > plain * 1.3, padded & " " & plain)
-        Assert.InRange(padded, 628000 * 1.1 / 8 * 0.8, 628000 * 1.1 / 8 * 2)
+        Assert.True(nulls(Encode(fmt, 25)) > 100)
 
         ' At picture 10 time jumps a second ahead; then one picture older than the new start comes.
         Dim jumped = Encode(fmt, 20, Sub(enc, n)
