@@ -1,6 +1,8 @@
 Imports System.Runtime.InteropServices
 
 Public Class AudioTests
+    Inherits HostTest
+
     ''' <summary>
     ''' A sine of freq Hz on the given channels (all when Nothing), timed in samples.
     ''' </summary>

@@ -2,6 +2,8 @@ Imports System.Runtime.InteropServices
 Imports zaldeTix.calneRelCodecLibrary
 
 Public Class CodecLibraryTests
+    Inherits HostTest
+
     Private Shared Function AdtsFrames(ByVal blocks As Integer) As List(Of Byte())
         Dim l As New List(Of Byte())
         Using enc As New VCAACEncoder(48000, 2, 128000, True)

@@ -1,4 +1,16 @@
+''' <summary>
+''' Loads the native libraries ahead of their first call, as a host of the library does. Loaded so,
+''' the libsrt that SRT calls and the one Debian's libavformat links each keep their own globals.
+''' </summary>
+Public MustInherit Class HostTest
+    Shared Sub New()
+        calneRelCodecLibrary.LoadLibraries()
+    End Sub
+End Class
+
 Public Class CoreTests
+    Inherits HostTest
+
     Private Shared ReadOnly LogDir As String = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "calneRelStorage", "logs")
 
     <Fact>

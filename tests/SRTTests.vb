@@ -2,6 +2,8 @@ Imports System.Net
 Imports System.Threading
 
 Public Class SRTTests
+    Inherits HostTest
+
     Private Shared ReadOnly Local As IPAddress = IPAddress.Parse("127.0.0.1")
 
     Private Shared Function FreePort() As Integer

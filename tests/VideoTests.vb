@@ -3,6 +3,8 @@ Imports zaldeTix.calneRelCodecLibrary
 Imports zaldeTix.MediaFoundation
 
 Public Class VideoTests
+    Inherits HostTest
+
     Friend Shared Function Format(ByVal codec As TSCodec, Optional ByVal channels As Integer = 2) As TSFormat
         Return New TSFormat With {.VideoCodec = codec, .Size = New VCSize(320, 240), .FrameRate = 25, .KeyFrameInterval = 25, .VideoBandwidth = 500000,
             .AudioCodec = TSCodec.AAC, .SampleRate = 48000, .Channels = channels, .AudioBandwidth = 128000}
