@@ -1,4 +1,5 @@
-# Builds the native stand-ins in stubs/, the library and its tests, then runs the tests under Mono.
+# `make test` builds the native stand-ins in stubs/, the library and its tests, then runs the tests
+# under Mono; `make example` builds and starts the example (PORT=9000 by default).
 RUNNER = $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 OUT = tests/bin/Debug/net48
 FFMPEG = $(shell pkg-config --cflags --libs libavformat libavcodec libswresample libswscale libavutil)
@@ -16,4 +17,9 @@ $(STUBS):
 	mkdir -p stubs/build
 	gcc -shared -fPIC -O2 -Wall -o $@ $^ $(FFMPEG)
 
-.PHONY: test build
+PORT = 9000
+example: $(STUBS)
+	dotnet build example/zaldeTix.Example.vbproj
+	cd example/bin/Debug/net48 && MONO_IOMAP=all mono zaldeTix.Example.exe $(PORT)
+
+.PHONY: test build example
