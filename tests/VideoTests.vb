@@ -167,10 +167,11 @@ Public Class VideoTests
 
     <Fact>
     Public Sub ForceKeyFrameMakesTheNextFrameAKeyFrame()
-        Dim d = Demux(Encode(Format(TSCodec.H264), 12, Sub(enc, n)
+        ' Key frames come every KeyFrameInterval (25) pictures, and where one is forced.
+        Dim d = Demux(Encode(Format(TSCodec.H264), 30, Sub(enc, n)
                                                             If n = 7 Then enc.ForceKeyFrame()
                                                         End Sub))
         Dim keys = d.Packets.Where(Function(p) p.StreamIndex = 1).Select(Function(p, k) If((p.Flags And AV_PKT_FLAG_KEY) <> 0, k, -1)).Where(Function(k) k >= 0)
-        Assert.Equal({0, 7}, keys)
+        Assert.Equal({0, 7, 25}, keys)
     End Sub
 End Class

@@ -1,10 +1,8 @@
+' Stand-in for Windows Media Foundation, which cannot be had here. MFEncoder and MFDecoder code
+' video through calneRelCodecLibrary's video calls instead of Media Foundation transforms.
 Imports System.Runtime.InteropServices
 Imports zaldeTix.calneRelCodecLibrary
 
-''' <summary>
-''' Stand-in for Windows Media Foundation, which cannot be had here. MFEncoder and MFDecoder code
-''' video through calneRelCodecLibrary's video calls instead of Media Foundation transforms.
-''' </summary>
 Namespace MediaFoundation
     Public Enum MFMediaType
         H264
