@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 
 Public Enum MPEG4AudioObjectType
-    AACMain = 1
     AACLC = 2
 End Enum
 
