@@ -29,7 +29,7 @@ Public Class SRTTests
     ''' Counts what a receiving end raises.
     ''' </summary>
     Private Class Received
-        Public Connected, Frames, Samples, Data As Integer
+        Public Connected, Frames, Samples, SamplesPerChannel, Data, Exceptions As Integer
         Public FirstFrame As VCSize
         Public FrameTimes As New List(Of Long)
         Public LastSample As VCSample
@@ -45,9 +45,11 @@ Public Class SRTTests
                                        End Sub
             AddHandler r.SamplesArrived, Sub(s, e)
                                              LastSample = e.Sample
+                                             Interlocked.Add(SamplesPerChannel, e.Sample.SamplesPerChannel)
                                              Interlocked.Increment(Samples)
                                          End Sub
             AddHandler r.DataArrived, Sub(s, e) Interlocked.Increment(Data)
+            AddHandler r.ThreadException, Sub(s, e) Interlocked.Increment(Exceptions)
         End Sub
     End Class
 
@@ -83,7 +85,9 @@ Public Class SRTTests
             Dim r As New Received(l)
             Assert.True(WaitFor(Function() c.IsConnected()))
             Pump(c, 25)
-            Assert.True(WaitFor(Function() r.Frames >= 15 And r.Samples > 0))
+            ' At least 90% of the 25 * 1920 samples a channel that were sent are raised.
+            Assert.True(WaitFor(Function() r.Frames >= 15 And r.SamplesPerChannel >= 25 * 1920 * 9 \ 10))
+            Assert.Equal(0, r.Exceptions)
             Assert.Equal(1, r.Connected)
             Assert.Equal(New VCSize(320, 240), r.FirstFrame)
             Assert.Equal(2, r.LastSample.Channels)

@@ -111,6 +111,12 @@ Public Class VideoTests
         Dim frames = DecodeVideo(New VC264Decoder(Nothing, 25), d, 1)
         Assert.Equal(25, frames.Count)
         Assert.True(frames.All(Function(f) f.Size.Width = 320 And f.Size.Height = 240 And f.Format = VCVideoFormat.UYVY))
+        ' At the centre of picture 0, Y is 120 and U and V come from chroma row 60: (240 + 60) And 255 = 44.
+        Dim uyvy(3) As Byte
+        Marshal.Copy(frames(0).GetBuffer(0).LockBuffer() + 120 * 640 + 160 * 2, uyvy, 0, 4)
+        Assert.InRange(uyvy(0), 40, 48)
+        Assert.InRange(uyvy(1), 116, 124)
+        Assert.InRange(uyvy(2), 40, 48)
         Dim audio = AudioTests.Decode(d.Data.Where(Function(b, k) d.Packets(k).StreamIndex = 0), 48000, 2)
         Assert.True(audio.Sum(Function(s) s.SamplesPerChannel) >= 40 * 1024)
     End Sub
@@ -165,10 +171,12 @@ Public Class VideoTests
         Assert.Equal(video(0).PTS, video(10).PTS)
     End Sub
 
-    <Fact>
-    Public Sub ForceKeyFrameMakesTheNextFrameAKeyFrame()
+    <Theory>
+    <InlineData(TSCodec.H264)>
+    <InlineData(TSCodec.HEVC)>
+    Public Sub ForceKeyFrameMakesTheNextFrameAKeyFrame(ByVal codec As TSCodec)
         ' Key frames come every KeyFrameInterval (25) pictures, and where one is forced.
-        Dim d = Demux(Encode(Format(TSCodec.H264), 30, Sub(enc, n)
+        Dim d = Demux(Encode(Format(codec), 30, Sub(enc, n)
                                                             If n = 7 Then enc.ForceKeyFrame()
                                                         End Sub))
         Dim keys = d.Packets.Where(Function(p) p.StreamIndex = 1).Select(Function(p, k) If((p.Flags And AV_PKT_FLAG_KEY) <> 0, k, -1)).Where(Function(k) k >= 0)

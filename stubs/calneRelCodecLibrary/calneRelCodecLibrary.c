@@ -223,7 +223,8 @@ int FF_SetAudioCodec(FFInstance *i, const char *codecName, int sampleFormat, int
     return ret < 0 ? ret : 0;
 }
 
-/* Encoders are set up without B-frames and for low delay, so output order is input order. */
+/* Encoders are set up without B-frames and for low delay, so output order is input order. Pictures go in
+ * the encoder's first pixel format: this libswscale's NV12 to NV12 copy leaves the chroma at 0. */
 int FF_SetVideoCodec(FFInstance *i, const char *codecName, int pix_fmt, int width, int height, int bitRate,
                      int profile, int timebaseN, int timebaseD, int decode)
 {
@@ -235,8 +236,6 @@ int FF_SetVideoCodec(FFInstance *i, const char *codecName, int pix_fmt, int widt
     if (!ctx) return decode ? AVERROR_DECODER_NOT_FOUND : AVERROR_ENCODER_NOT_FOUND;
     if (!decode) {
         ctx->pix_fmt = c->pix_fmts ? c->pix_fmts[0] : pix_fmt;
-        for (const enum AVPixelFormat *p = c->pix_fmts; p && *p != AV_PIX_FMT_NONE; p++)
-            if (*p == pix_fmt) ctx->pix_fmt = pix_fmt;
         ctx->width = width;
         ctx->height = height;
         ctx->bit_rate = bitRate;
@@ -248,6 +247,7 @@ int FF_SetVideoCodec(FFInstance *i, const char *codecName, int pix_fmt, int widt
         av_opt_set(ctx->priv_data, "preset", "ultrafast", 0);
         if (!strncmp(c->name, "libx26", 6)) av_opt_set(ctx->priv_data, "tune", "zerolatency", 0);
         av_opt_set(ctx->priv_data, "x265-params", "log-level=error", 0);
+        av_opt_set_int(ctx->priv_data, "forced-idr", 1, 0);
         av_opt_set(ctx->priv_data, "usage", "realtime", 0);
         av_opt_set_int(ctx->priv_data, "cpu-used", 8, 0);
         av_opt_set_int(ctx->priv_data, "lag-in-frames", 0, 0);
@@ -372,7 +372,8 @@ int FF_ReturnPacket(FFInstance *i, FFPacket *p)
     return 0;
 }
 
-/* Demuxing from a read_packet callback. Streams show up as the demuxer meets them. */
+/* Demuxing from a read_packet callback. The stream information is read first, so that the packets of
+ * a PES holding several AAC frames all get their time. */
 int FF_SetInputFormat(FFInstance *i, const char *formatName, void *opaque, int pkt_size,
                       int (*read_packet)(void *, uint8_t *, int), int64_t (*seek)(void *, int64_t, int))
 {
@@ -383,7 +384,9 @@ int FF_SetInputFormat(FFInstance *i, const char *formatName, void *opaque, int p
     i->ic->pb->max_packet_size = pkt_size;
     i->ic->flags |= AVFMT_FLAG_CUSTOM_IO;
     i->ic->max_probe_packets = 1;
-    return avformat_open_input(&i->ic, NULL, fmt, NULL);
+    int ret = avformat_open_input(&i->ic, NULL, fmt, NULL);
+    if (ret >= 0) ret = avformat_find_stream_info(i->ic, NULL);
+    return ret < 0 ? ret : 0;
 }
 
 static void stream_info(AVFormatContext *s, int index, FFStreamInfo *info)
