@@ -81,38 +81,44 @@ Public Class SRTTests
     Public Sub CallerSendsAndListenerReceivesDecoded()
         Dim port = FreePort()
         Dim id = "cam-" & Guid.NewGuid().ToString("N")
-        Using l = Listener(port, True), c = Caller(port, False, Nothing, id)
+        ' The listener's handlers are attached before the caller exists, so no connection is missed.
+        Using l = Listener(port, True)
             Dim r As New Received(l)
-            Assert.True(WaitFor(Function() c.IsConnected()))
-            Pump(c, 25)
-            ' At least 90% of the 25 * 1920 samples a channel that were sent are raised.
-            Assert.True(WaitFor(Function() r.Frames >= 15 And r.SamplesPerChannel >= 25 * 1920 * 9 \ 10))
-            Assert.Equal(0, r.Exceptions)
-            Assert.Equal(1, r.Connected)
-            Assert.Equal(New VCSize(320, 240), r.FirstFrame)
-            Assert.Equal(2, r.LastSample.Channels)
-            Assert.Equal(r.LastSample.SamplesPerChannel * 2, r.LastSample.Samples.Length)
-            Assert.Equal(TSCodec.H264, l.GetCurrentVideoCodec())
-            Assert.Equal(0, r.Data)
-            Assert.True(l.GetSocket().GetStatistics(False, False).pktRecvTotal > 0)
-            Assert.True(c.GetSocket().GetStatistics(False, False).pktSentTotal > 0)
+            Using c = Caller(port, False, Nothing, id)
+                Assert.True(WaitFor(Function() c.IsConnected()))
+                Pump(c, 25)
+                ' At least 90% of the 25 * 1920 samples a channel that were sent are raised.
+                Assert.True(WaitFor(Function() r.Frames >= 15 And r.SamplesPerChannel >= 25 * 1920 * 9 \ 10))
+                Assert.Equal(0, r.Exceptions)
+                Assert.Equal(1, r.Connected)
+                Assert.Equal(New VCSize(320, 240), r.FirstFrame)
+                Assert.Equal(2, r.LastSample.Channels)
+                Assert.Equal(r.LastSample.SamplesPerChannel * 2, r.LastSample.Samples.Length)
+                Assert.Equal(TSCodec.H264, l.GetCurrentVideoCodec())
+                Assert.Equal(0, r.Data)
+                Assert.True(l.GetSocket().GetStatistics(False, False).pktRecvTotal > 0)
+                Assert.True(c.GetSocket().GetStatistics(False, False).pktSentTotal > 0)
 
-            l.SetDataEnabled(True)
-            Pump(c, 5)
-            Assert.True(WaitFor(Function() r.Data > 0))
-            Dim log = IO.File.ReadAllText(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "calneRelStorage", "logs", "vc-" & Now.ToString("yyyyMMdd") & ".log"))
-            Assert.Contains("SRT.Listener.StreamID: " & id, log)
+                l.SetDataEnabled(True)
+                Pump(c, 5)
+                Assert.True(WaitFor(Function() r.Data > 0))
+                Dim log = IO.File.ReadAllText(IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "calneRelStorage", "logs", "vc-" & Now.ToString("yyyyMMdd") & ".log"))
+                Assert.Contains("SRT.Listener.StreamID: " & id, log)
+            End Using
         End Using
     End Sub
 
     <Fact>
     Public Sub ListenerSendsToTwoCallers()
         Dim port = FreePort()
-        Using l = Listener(port, False), c1 = Caller(port, True), c2 = Caller(port, True)
-            Dim r1 As New Received(c1), r2 As New Received(c2), rl As New Received(l)
-            Assert.True(WaitFor(Function() rl.Connected = 2))
-            Pump(l, 25)
-            Assert.True(WaitFor(Function() r1.Frames > 10 And r2.Frames > 10))
+        Using l = Listener(port, False)
+            Dim rl As New Received(l)
+            Using c1 = Caller(port, True), c2 = Caller(port, True)
+                Dim r1 As New Received(c1), r2 As New Received(c2)
+                Assert.True(WaitFor(Function() rl.Connected = 2))
+                Pump(l, 25)
+                Assert.True(WaitFor(Function() r1.Frames > 10 And r2.Frames > 10))
+            End Using
         End Using
     End Sub
 
