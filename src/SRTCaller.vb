@@ -171,9 +171,10 @@ Public Class SRTCaller
 
     Public Overrides Function GetCurrentVideoCodec() As TSCodec
 
-        If m_Decoder IsNot Nothing Then
+        Dim d As SRTDecoder = m_Decoder
+        If d IsNot Nothing Then
 
-            Return m_Decoder.CurrentVideoCodec
+            Return d.CurrentVideoCodec
         Else
 
             Return TSCodec.None

@@ -23,8 +23,8 @@ Public Class SRTListener
 
     SRT.ConfigureOptions(m_Socket, o)
     Dim su = SRT.CreateSocketAddressV4(src)
-    If SRT.srt_bind(m_Socket, su, Marshal.SizeOf(su)) <> 0 Then Throw New VCException("Error binding to SRT socket.")
-    If SRT.srt_listen(m_Socket, 5) <> 0 Then Throw New VCException("Error listening on SRT socket.")
+    If SRT.srt_bind(m_Socket, su, Marshal.SizeOf(su)) <> 0 Then Dispose() : Throw New VCException("Error binding to SRT socket.")
+    If SRT.srt_listen(m_Socket, 5) <> 0 Then Dispose() : Throw New VCException("Error listening on SRT socket.")
 
     m_ListenThread = New VCThread
     m_ListenThread.StartThread(AddressOf ProcFunc, Nothing)
@@ -70,8 +70,11 @@ Public Class SRTListener
       Else
         ' Builds a new array rather than changing m_Senders in place, so Write and GetSocket,
         ' which may be iterating the old array on another thread, always see a complete array.
+        ' Senders whose peers have gone are disposed and left out.
         Dim l As New List(Of SRTSend)
-        l.AddRange(m_Senders)
+        For Each v In m_Senders
+          If v.IsConnected Then l.Add(v) Else v.Dispose()
+        Next
         l.Add(New SRTSend(newsocket))
         m_Senders = l.ToArray
         VCLogging.WriteInfo("SRT.Listener.NewSend")

@@ -30,11 +30,11 @@ Public Class VCLog
     ''' <summary>
     ''' Writes to a per-name log file for the current day in the shared log folder. Two
     ''' instances with the same name on the same day open the same path, and the StreamWriter
-    ''' overwrites the file.
+    ''' appends to the file.
     ''' </summary>
     Public Sub New(ByVal logName As String)
         Dim _fileName = VCLogging.LogPath & "\" & logName & "-" & Now.ToString("yyyyMMdd") & ".log"
-        m_Stream = New System.IO.StreamWriter(_fileName)
+        m_Stream = New System.IO.StreamWriter(_fileName, True)
         ' Each line reaches disk as it is written, so the log survives a crash.
         m_Stream.AutoFlush = True
     End Sub

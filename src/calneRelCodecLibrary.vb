@@ -422,7 +422,7 @@ Public Class calneRelCodecLibrary
         Select Case f
             Case FFSampleFormat.S16, FFSampleFormat.S16P
                 Return 2
-            Case FFSampleFormat.F32, FFSampleFormat.F32P
+            Case FFSampleFormat.S32, FFSampleFormat.S32P, FFSampleFormat.F32, FFSampleFormat.F32P
                 Return 4
             Case Else
                 Return 1

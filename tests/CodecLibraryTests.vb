@@ -68,6 +68,7 @@ Public Class CodecLibraryTests
         Assert.Equal(VCAudioFormat.Float32P, GetVCAudioFormat(FFSampleFormat.F32P))
         Assert.Equal(VCAudioFormat.PCM16, GetVCAudioFormat(FFSampleFormat.S16))
         Assert.Equal(VCAudioFormat.Unknown, GetVCAudioFormat(CType(0, FFSampleFormat)))
+        Assert.Equal({2, 4, 4, 4}, {FFSampleFormat.S16P, FFSampleFormat.S32, FFSampleFormat.S32P, FFSampleFormat.F32}.Select(AddressOf GetBytesPerSample))
     End Sub
 
     <Fact>

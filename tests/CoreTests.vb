@@ -25,10 +25,13 @@ Public Class CoreTests
         Assert.Contains("[Error] src " & _id, _text)
         Assert.Contains("boom " & _id, _text)
 
-        Using _log As New VCLog("test-" & _id)
-            _log.WriteLine("line " & _id)
-        End Using
-        Assert.Equal("line " & _id, IO.File.ReadAllText(IO.Path.Combine(LogDir, "test-" & _id & "-" & Now.ToString("yyyyMMdd") & ".log")).Trim())
+        ' A second log of the same name on the same day adds to the first one's file.
+        For Each _line In {"line 1", "line 2"}
+            Using _log As New VCLog("test-" & _id)
+                _log.WriteLine(_line)
+            End Using
+        Next
+        Assert.Equal({"line 1", "line 2"}, IO.File.ReadAllLines(IO.Path.Combine(LogDir, "test-" & _id & "-" & Now.ToString("yyyyMMdd") & ".log")))
     End Sub
 
     Private Shared Function ValidFormat() As TSFormat
