@@ -67,9 +67,9 @@ Public Class FAACEncoder
         ' The configuration is copied out of the library, edited, and written back to the same
         ' pointer before it is applied.
         _conf = CType(Runtime.InteropServices.Marshal.PtrToStructure(pI, GetType(libfaac.faacEncConfiguration)), libfaac.faacEncConfiguration)
-        ' Type 2 is AAC LC, matching the ADTS writer. Input format 1 is 16-bit PCM, which is
-        ' why WriteSamples converts to Short.
-        _conf.aacObjectType = 2
+        ' AAC LC matches the ADTS writer. Input format 1 is 16-bit PCM, which is why
+        ' WriteSamples converts to Short.
+        _conf.aacObjectType = MPEG4AudioObjectType.AACLC
         _conf.inputformat = 1
         _conf.useTns = 0
         _conf.useLfe = 0
@@ -117,7 +117,7 @@ Public Class FAACEncoder
 
         m_OutputBuffer = New Byte(m_MaxOutputBytes - 1) {}
         ' Two bytes per 16-bit sample. One full buffer is exactly one encode call.
-        m_ReadBuffer = New Byte(m_InputSamples * 2 - 1) {}
+        m_ReadBuffer = New Byte(m_InputSamples * BYTES_PER_SAMPLE - 1) {}
         m_ReadBufferPos = 0
 
         ' Samples per channel in one block. For example, 2048 total samples over 2 channels

@@ -389,8 +389,7 @@ Public Class SRT
     Public Shared Function CreateSocketAddressV4(ByVal ip As IPEndPoint) As sockaddr_in
 
         Dim e As New sockaddr_in
-        ' 2 is AF_INET.
-        e.sin_family = 2
+        e.sin_family = AF_INET
         e.sin_port = ConvertPort(CUShort(ip.Port))
         Dim b As Byte() = ip.Address.GetAddressBytes()
         e.sin_addr.s_b4 = b(3)

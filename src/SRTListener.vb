@@ -17,9 +17,9 @@ Public Class SRTListener
     m_Receiver = receiver
     m_ReceiverDevice = receiverDevice
     m_SRTOptions = o
-    m_Socket = SRT.srt_socket(2, 2, 0)
+    m_Socket = SRT.srt_socket(SRT.AF_INET, SRT.SOCK_DGRAM, 0)
 
-    If m_Socket = -1 Then Throw New VCException("Error creating SRT socket.")
+    If m_Socket = SRT.SRT_ERROR Then Throw New VCException("Error creating SRT socket.")
 
     SRT.ConfigureOptions(m_Socket, o)
     Dim su = SRT.CreateSocketAddressV4(src)
@@ -53,7 +53,7 @@ Public Class SRTListener
   Protected Sub ProcFunc()
     Dim sa As SRT.sockaddr_in
     Dim newsocket As Integer = SRT.srt_accept(m_Socket, sa, Marshal.SizeOf(sa))
-    If newsocket <> -1 Then
+    If newsocket <> SRT.SRT_ERROR Then
       m_LastDestination = SRT.CreateEndPointV4(sa)
 
       If m_Receiver Then

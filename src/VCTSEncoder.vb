@@ -161,11 +161,11 @@ Public Class TSEncoder
         End If
 
         Dim _fmt = m_Format
-        Dim _rc = calneRelCodecLibrary.FF_SetOutputFormat2(m_Instance, "mpegts", GetCodecName(_fmt.VideoCodec), GetCodecName(_fmt.AudioCodec),
+        Dim _rc = calneRelCodecLibrary.FF_SetOutputFormat2(m_Instance, calneRelCodecLibrary.MUX_TS, GetCodecName(_fmt.VideoCodec), GetCodecName(_fmt.AudioCodec),
          m_ATracks,
          _fmt.SampleRate,
          IntPtr.Zero, m_MuxRate,
-         1316,
+         SRT.PACKET_SIZE,
         m_pWriteFunc)
 
         If (_rc <> 0) Then
@@ -209,13 +209,13 @@ Public Class TSEncoder
     Private Function GetCodecName(ByVal c As TSCodec) As String
         Select Case c
             Case TSCodec.H264
-                Return "h264"
+                Return calneRelCodecLibrary.CODEC_H264
             Case TSCodec.AV1
-                Return "libaom-av1"
+                Return calneRelCodecLibrary.CODEC_LIBAOM_AV1
             Case TSCodec.AAC
-                Return "aac"
+                Return calneRelCodecLibrary.CODEC_AAC
             Case TSCodec.HEVC
-                Return "hevc"
+                Return calneRelCodecLibrary.CODEC_HEVC
         End Select
         Throw New VCException("Codec not supported")
     End Function
@@ -271,7 +271,7 @@ Public Class TSEncoder
             Dim _bufLen = _buf.CurrentLength
             ' Converts 100-ns units to the 90 kHz transport clock. For example, 10000000
             ' becomes 90000. PTS and DTS are passed equal.
-            _ts = (_ts * 90000) / 10000000
+            _ts = (_ts * SRT.TS_TIME_BASE) / SRT.NS_TIME_BASE
             Dim _keyFrame = 0
             If (f.KeyFrame) Then
                 _keyFrame = 1
@@ -291,7 +291,7 @@ Public Class TSEncoder
         If (m_MuxRate > 0) Then
             ' Converts from samples to 100-ns units first, so video and audio share one
             ' discontinuity check and offset.
-            _ts = (_ts * 10000000) / m_Format.SampleRate
+            _ts = (_ts * SRT.NS_TIME_BASE) / m_Format.SampleRate
             _CheckDiscontinuity(_ts)
             _ts = _ts - m_Offset
             If (_ts < 0) Then
@@ -299,11 +299,11 @@ Public Class TSEncoder
                 Return
             End If
 
-            _ts = (_ts * 90000) / 10000000
+            _ts = (_ts * SRT.TS_TIME_BASE) / SRT.NS_TIME_BASE
         Else
             ' Converts samples straight to 90 kHz. For example, 48000 samples at 48000 Hz
             ' gives 90000.
-            _ts = (_ts * 90000) / m_Format.SampleRate
+            _ts = (_ts * SRT.TS_TIME_BASE) / m_Format.SampleRate
         End If
 
         Dim _rc = calneRelCodecLibrary.FF_WriteFormat(m_Instance, idx, f.Data, f.DataLength, 0, _ts, _ts, 0)
