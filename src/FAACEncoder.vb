@@ -42,11 +42,11 @@ Public Class FAACEncoder
         End If
         ' Scales the requested bitrate by sampleRate/44100, then splits it per channel. For
         ' example, 128000 at 48000 Hz gives 139320, so 69660 per channel for stereo.
-        Dim _byteRate As Int64 = br
-        _byteRate = _byteRate * sampleRate
-        _byteRate = _byteRate / 44100.0
+        Dim _bitRate As Int64 = br
+        _bitRate = _bitRate * sampleRate
+        _bitRate = _bitRate / 44100.0
 
-        m_BitRatePerChannel = _byteRate / ch
+        m_BitRatePerChannel = _bitRate / ch
         m_SampleRate = sampleRate
         m_Channels = ch
         m_ADTS = adts

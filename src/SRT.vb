@@ -461,10 +461,10 @@ Public Class SRT
         ' Converts latency in ms to whole seconds using CInt rounding, with a minimum of 1. For
         ' example, 2500 ms gives 2 s and a default buffer of 2 × 5390336 = 10,780,672 bytes. 120
         ' ms rounds to 0, which is raised to 1.
-        Dim ms As Integer = CInt(o.Latency / 1000)
-        If ms <= 0 Then ms = 1
-        If o.SendBuffer = 0 Then o.SendBuffer = 5390336 * ms
-        If o.ReceiveBuffer = 0 Then o.ReceiveBuffer = 5390336 * ms
+        Dim seconds As Integer = CInt(o.Latency / 1000)
+        If seconds <= 0 Then seconds = 1
+        If o.SendBuffer = 0 Then o.SendBuffer = 5390336 * seconds
+        If o.ReceiveBuffer = 0 Then o.ReceiveBuffer = 5390336 * seconds
 
         ' A negative buffer size leaves the library default.
         If o.SendBuffer > 0 Then
@@ -480,26 +480,26 @@ Public Class SRT
     End Sub
 
     ''' <summary>
-    ''' Reads into a 64 KiB scratch buffer. keySize comes back as the byte count actually returned,
-    ''' and only those bytes are decoded. An empty stream ID returns Nothing.
+    ''' Reads into a 64 KiB scratch buffer. bufferSize comes back as the byte count actually
+    ''' returned, and only those bytes are decoded. An empty stream ID returns Nothing.
     ''' </summary>
     Public Shared Function GetStreamID(ByVal sck As Integer) As String
 
-        Dim keySize As Integer = 65536
-        Dim key As IntPtr = Marshal.AllocHGlobal(keySize)
+        Dim bufferSize As Integer = 65536
+        Dim buffer As IntPtr = Marshal.AllocHGlobal(bufferSize)
         Try
 
-            Dim r As Integer = srt_getsockflag(sck, SRT_SOCKOPT.SRTO_STREAMID, key, keySize)
-            If r = 0 AndAlso keySize > 0 Then
+            Dim r As Integer = srt_getsockflag(sck, SRT_SOCKOPT.SRTO_STREAMID, buffer, bufferSize)
+            If r = 0 AndAlso bufferSize > 0 Then
 
-                Dim data(keySize - 1) As Byte
-                Marshal.Copy(key, data, 0, data.Length)
+                Dim data(bufferSize - 1) As Byte
+                Marshal.Copy(buffer, data, 0, data.Length)
                 Return Encoding.UTF8.GetString(data)
             End If
         Finally
 
             ' Runs on every path, including a decode exception.
-            Marshal.FreeHGlobal(key)
+            Marshal.FreeHGlobal(buffer)
         End Try
         Return Nothing
     End Function
@@ -508,17 +508,17 @@ Public Class SRT
         ' Sent as UTF-8 bytes without a terminator, with the length counted in bytes. The library
         ' rejects stream IDs longer than 512 bytes, which raises the exception below.
         Dim data() As Byte = Encoding.UTF8.GetBytes(streamID)
-        Dim key As IntPtr = Marshal.AllocHGlobal(data.Length)
+        Dim buffer As IntPtr = Marshal.AllocHGlobal(data.Length)
         Try
 
-            Marshal.Copy(data, 0, key, data.Length)
-            Dim r As Integer = srt_setsockflag(sck, SRT_SOCKOPT.SRTO_STREAMID, key, data.Length)
+            Marshal.Copy(data, 0, buffer, data.Length)
+            Dim r As Integer = srt_setsockflag(sck, SRT_SOCKOPT.SRTO_STREAMID, buffer, data.Length)
             If r <> 0 Then Throw New VCException("Could Not set SRT StreamID")
             VCLogging.WriteInfo("SRT.StreamIDSet: " & streamID)
         Finally
 
             ' Freed in Finally, so a rejected stream ID does not leak the buffer.
-            Marshal.FreeHGlobal(key)
+            Marshal.FreeHGlobal(buffer)
         End Try
     End Sub
 End Class

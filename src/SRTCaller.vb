@@ -144,7 +144,7 @@ Public Class SRTCaller
 
         OnSamplesArrived(e)
     End Sub
-    Private Sub m_Socket_ThreadException(ByVal sender As Object, ByVal e As VCExceptionEventArgs) Handles m_SendReceive.ThreadException
+    Private Sub m_SendReceive_ThreadException(ByVal sender As Object, ByVal e As VCExceptionEventArgs) Handles m_SendReceive.ThreadException
         OnThreadException(e.Exception, "SRTConnect.SocketThread")
     End Sub
 

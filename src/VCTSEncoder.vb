@@ -230,7 +230,7 @@ Public Class TSEncoder
     ''' Timestamps are in 100-ns units. The first one sets the offset. Earlier values are left
     ''' for the callers to drop. Backward jumps never count as discontinuities.
     ''' </summary>
-    Private Sub _CheckDiscontinuity(ByVal tsns As Int64)
+    Private Sub CheckDiscontinuity(ByVal tsns As Int64)
         If (m_LastTimestamp = -1) Then
             m_LastTimestamp = tsns
             m_Offset = tsns
@@ -257,7 +257,7 @@ Public Class TSEncoder
     Private Sub WriteFrameInternal(ByVal f As VCFrame)
         Dim _ts = f.Timestamp
         If (m_MuxRate > 0) Then
-            _CheckDiscontinuity(_ts)
+            CheckDiscontinuity(_ts)
             _ts = _ts - m_Offset
             If (_ts < 0) Then
                 VCLogging.WriteInfo("TS.SkipVideo: " & _ts)
@@ -292,7 +292,7 @@ Public Class TSEncoder
             ' Converts from samples to 100-ns units first, so video and audio share one
             ' discontinuity check and offset.
             _ts = (_ts * SRT.NS_TIME_BASE) / m_Format.SampleRate
-            _CheckDiscontinuity(_ts)
+            CheckDiscontinuity(_ts)
             _ts = _ts - m_Offset
             If (_ts < 0) Then
                 VCLogging.WriteInfo("TS.SkipAudio: " & _ts)
