@@ -62,7 +62,7 @@ Public Class FAACEncoder
             Throw New VCException("Could not create FAAC Encoder")
         End If
 
-        Dim _conf As New libfaac.faacEncConfiguration()
+        Dim _conf As libfaac.faacEncConfiguration
         Dim pI As IntPtr = libfaac.faacEncGetCurrentConfiguration(m_Handle)
         ' The configuration is copied out of the library, edited, and written back to the same
         ' pointer before it is applied.

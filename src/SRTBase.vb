@@ -73,7 +73,7 @@ Public MustInherit Class SRTBase
         If instantaneous Then instantaneous_i = 1
 
         ' The flags go to the native call as 0 or 1. The result code is not looked at.
-        Dim result As Integer = SRT.srt_bistats(m_Socket, ret, clear_i, instantaneous_i)
+        SRT.srt_bistats(m_Socket, ret, clear_i, instantaneous_i)
 
         Return ret
     End Function

@@ -1,5 +1,3 @@
-Imports System.Runtime.CompilerServices
-
 ''' <summary>
 ''' Muxes one video and one or more AAC streams into MPEG-TS. Output is raised through
 ''' PacketEncoded.
@@ -22,8 +20,7 @@ Public Class TSEncoder
     Public Event PacketEncoded(ByVal sender As Object, ByVal e As TSPacketEventArgs)
 
     Protected Sub OnPacketEncoded(ByVal buf() As Byte, ByVal len As Integer)
-        Dim _args As New TSPacketEventArgs(buf, len)
-        RaiseEvent PacketEncoded(Me, _args)
+        RaiseEvent PacketEncoded(Me, New TSPacketEventArgs(buf, len))
     End Sub
 
     Private Sub MuxProc()
@@ -160,10 +157,9 @@ Public Class TSEncoder
             Throw New VCException("Could not create TS Muxer.")
         End If
 
-        Dim _fmt = m_Format
-        Dim _rc = calneRelCodecLibrary.FF_SetOutputFormat2(m_Instance, calneRelCodecLibrary.MUX_TS, GetCodecName(_fmt.VideoCodec), GetCodecName(_fmt.AudioCodec),
+        Dim _rc = calneRelCodecLibrary.FF_SetOutputFormat2(m_Instance, calneRelCodecLibrary.MUX_TS, GetCodecName(m_Format.VideoCodec), GetCodecName(m_Format.AudioCodec),
          m_ATracks,
-         _fmt.SampleRate,
+         m_Format.SampleRate,
          IntPtr.Zero, m_MuxRate,
          SRT.PACKET_SIZE,
         m_pWriteFunc)
@@ -268,7 +264,6 @@ Public Class TSEncoder
         Dim _buf = f.GetBuffer(0)
         Dim pBuf As IntPtr = _buf.LockBuffer()
         Try
-            Dim _bufLen = _buf.CurrentLength
             ' Converts 100-ns units to the 90 kHz transport clock. For example, 10000000
             ' becomes 90000. PTS and DTS are passed equal.
             _ts = (_ts * SRT.TS_TIME_BASE) / SRT.NS_TIME_BASE
@@ -276,7 +271,7 @@ Public Class TSEncoder
             If (f.KeyFrame) Then
                 _keyFrame = 1
             End If
-            Dim _rc = calneRelCodecLibrary.FF_WriteFormat(m_Instance, m_VideoIndex, pBuf, _bufLen, _keyFrame, _ts, _ts, 0)
+            Dim _rc = calneRelCodecLibrary.FF_WriteFormat(m_Instance, m_VideoIndex, pBuf, _buf.CurrentLength, _keyFrame, _ts, _ts, 0)
 
             If (_rc < 0) Then
                 Throw New VCException("SRT Write Video Error: " & _rc)
