@@ -12,11 +12,11 @@ Public Class TSAudioStream
 
     Private m_Sample As VCSample
 
-    Public Sub New(ByVal idx As Integer, ByVal sRate As Integer, ByVal ch As Integer, ByVal bandwdth As Integer)
+    Public Sub New(ByVal idx As Integer, ByVal sRate As Integer, ByVal ch As Integer, ByVal bandwidth As Integer)
         m_AudioIndex = idx
         m_SampleRate = sRate
         m_Channels = ch
-        m_Bandwidth = bandwdth
+        m_Bandwidth = bandwidth
         m_Sample = New VCSample(sRate, sRate, ch, 0)
 
         ' More than 4 channels goes to the FAAC encoder, fewer to VCAACEncoder. Both emit
