@@ -131,7 +131,7 @@ Public Class FAACEncoder
     End Sub
 
     Private Function SamplesToTimestamp(ByVal samples As Int64) As Int64
-        samples = samples * 10000000
+        samples = samples * SRT.NS_TIME_BASE
         samples = samples / m_SampleRate
         Return samples
     End Function

@@ -11,7 +11,7 @@ Public Class VCAACDecoder
         ' MyBase.New first, so a shared helper creates it inline.
         MyBase.New(CreateInstance(), channels, sampleRate)
 
-        Dim _rc = calneRelCodecLibrary.FF_SetAudioCodec(m_Instance, "aac", 0, m_SampleRate, m_Channels, 0, Nothing, 1)
+        Dim _rc = calneRelCodecLibrary.FF_SetAudioCodec(m_Instance, calneRelCodecLibrary.CODEC_AAC, 0, m_SampleRate, m_Channels, 0, Nothing, 1)
         If (_rc <> 0) Then
             Throw New VCException("Error configuring decoder: " & _rc)
         End If
