@@ -64,6 +64,8 @@ End Class
 Public Class VCLogging
     'c:\Users\user\Documents\calneRelStorage\Logs\vc-20160219.log
     Private Shared m_LogPath As String
+    ' Lets one write through at a time, so a thread never finds the file still open by another.
+    Private Shared ReadOnly m_WriteLock As New Object
     Public Shared ReadOnly Property LogPath() As String
         Get
             Return m_LogPath
@@ -106,7 +108,9 @@ Public Class VCLogging
             Dim _fileName = m_LogPath & "\vc-" & Now.ToString("yyyyMMdd") & ".log"
             ' Opens, appends and closes the file on each call. This is slower, but no handle
             ' is held between writes.
-            My.Computer.FileSystem.WriteAllText(_fileName, message & vbNewLine, True)
+            SyncLock (m_WriteLock)
+                My.Computer.FileSystem.WriteAllText(_fileName, message & vbNewLine, True)
+            End SyncLock
         Catch ex As Exception
 
         End Try

@@ -25,6 +25,18 @@ Public Class CoreTests
         Assert.Contains("[Error] src " & _id, _text)
         Assert.Contains("boom " & _id, _text)
 
+        ' Lines written from several threads at once all reach the file.
+        Dim _threads = Enumerable.Range(0, 4).Select(Function(t) New Threading.Thread(
+            Sub()
+                For i = 0 To 199
+                    VCLogging.WriteInfo("thread " & t & " line " & i & " " & _id)
+                Next
+            End Sub)).ToList()
+        _threads.ForEach(Sub(t) t.Start())
+        _threads.ForEach(Sub(t) t.Join())
+        _text = IO.File.ReadAllText(IO.Path.Combine(LogDir, "vc-" & Now.ToString("yyyyMMdd") & ".log"))
+        Assert.Equal(800, Enumerable.Range(0, 800).Count(Function(n) _text.Contains("] thread " & (n \ 200) & " line " & (n Mod 200) & " " & _id & vbNewLine)))
+
         ' A second log of the same name on the same day adds to the first one's file.
         For Each _line In {"line 1", "line 2"}
             Using _log As New VCLog("test-" & _id)
